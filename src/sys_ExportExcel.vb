@@ -709,8 +709,8 @@ Public Class sys_ExportExcel
 
     ''' <summary>
     ''' Moves the start row of an "A1:B2" style address up by one and leaves the end as it is. For
-    ''' example, "B5:D20" becomes "B4:D20", "AB5:D20" becomes "AB4:D20", and the default "A1" start
-    ''' becomes "A0". The start column may have one or two letters; three letters, or no ":",
+    ''' example, "B5:D20" becomes "B4:D20", "AB5:D20" becomes "AB4:D20", and the default "A2" start
+    ''' becomes "A1". The start column may have one or two letters; three letters, or no ":",
     ''' throws.
     ''' </summary>
     Private Function GetLocationRangeCell(ByVal strRange As String) As String
@@ -735,10 +735,11 @@ Public Class sys_ExportExcel
     End Function
 
     ''' <summary>
-    ''' The default range covers a whole .xls sheet: 256 columns (up to IV) by 65536 rows.
+    ''' The default range reads a whole .xls sheet, 256 columns (up to IV) by 65536 rows, with its
+    ''' first row as the column names.
     ''' sheetindex indexes the list from GetExcelSheetNames, in the order the schema returns it.
     ''' </summary>
-    Public Function GetSheetData(ByVal excelFile As String, ByVal sheetindex As Integer, Optional ByVal RangeCell As String = "A1:IV65536") As DataSet
+    Public Function GetSheetData(ByVal excelFile As String, ByVal sheetindex As Integer, Optional ByVal RangeCell As String = "A2:IV65536") As DataSet
         Try
             Dim strRangeCell As String = GetLocationRangeCell(RangeCell)
             Dim sheetName As String = GetExcelSheetNames(excelFile)(sheetindex)
@@ -768,7 +769,7 @@ Public Class sys_ExportExcel
     ''' <summary>
     ''' sheetName must be written the way Jet lists it, with the trailing "$".
     ''' </summary>
-    Public Function GetSheetData(ByVal excelFile As String, ByVal sheetName As String, Optional ByVal RangeCell As String = "A1:IV65536") As DataSet
+    Public Function GetSheetData(ByVal excelFile As String, ByVal sheetName As String, Optional ByVal RangeCell As String = "A2:IV65536") As DataSet
         Try
             Dim strRangeCell As String = GetLocationRangeCell(RangeCell)
 
