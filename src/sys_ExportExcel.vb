@@ -41,7 +41,7 @@ Public Class sys_ExportExcel
                 System.IO.File.Copy(strTemplateLocation, strFileLocation, True)
                 wBooks = oExcel.Workbooks
                 wBooks.Open(strFileLocation)
-                wBook = wBooks(SheetNo)
+                wBook = wBooks(1)
                 wSheets = wBook.Worksheets
                 wSheet = wSheets(SheetNo)
                 wCells = wSheet.Cells
@@ -104,7 +104,7 @@ Public Class sys_ExportExcel
 
                 wBooks = oExcel.Workbooks
                 wBooks.Open(strFileLocation)
-                wBook = wBooks(SheetNo)
+                wBook = wBooks(1)
                 wSheets = wBook.Worksheets
 
             End If
@@ -140,9 +140,10 @@ Public Class sys_ExportExcel
             ' The path is read first, because ActiveWorkbook is reached through oExcel, which is
             ' cleared below.
             pathfile = oExcel.ActiveWorkbook.FullName 'Xac dinh vi tri file Excel
-            IndexProcess.Kill()
-            ' isShowResult holds the ShowResult of the last export, copy or format call;
-            ' SetFormulas does not change it.
+            For Each IndexProcess In System.Diagnostics.Process.GetProcessesByName("EXCEL")
+                IndexProcess.Kill()
+            Next
+            ' isShowResult holds the ShowResult of the last call that takes one.
             If isShowResult Then
                 System.Diagnostics.Process.Start(pathfile)   'Mo file Excel
             End If
@@ -188,7 +189,7 @@ Public Class sys_ExportExcel
             wSheet = wSheets(SheetNo)
             wCells = wSheet.Cells
             For i As Integer = BeginRow + 1 To num + BeginRow
-                wCells.Rows(i).Delete()
+                wCells.Rows(BeginRow + 1).Delete()
             Next
         Catch ex As Exception
             MessageBox.Show(ex.Message)
@@ -215,7 +216,7 @@ Public Class sys_ExportExcel
             wSheet = wSheets(SheetNo)
             wCells = wSheet.Cells
             For i As Integer = BeginCol + 1 To num + BeginCol
-                wCells.Columns(i).Delete()
+                wCells.Columns(BeginCol + 1).Delete()
             Next
         Catch ex As Exception
             MessageBox.Show(ex.Message)
@@ -338,9 +339,9 @@ Public Class sys_ExportExcel
                         ' Only Double, Int16, Int32 and Int64 values get FormatNumber; Decimal,
                         ' Single and DBNull cells keep the template's format.
                         If ary(iCol).GetType().ToString.ToLower() = "system.double" Or ary(iCol).GetType().ToString.ToLower() = "system.int32" Or ary(iCol).GetType().ToString.ToLower() = "system.integer" Or ary(iCol).GetType().ToString.ToLower() = "system.int16" Or ary(iCol).GetType().ToString.ToLower() = "system.int64" Then
-                            wCells.Range(PosColStart & (BeginRow + 1).ToString).NumberFormat = FormatNumber
+                            wCells.Range(PosColStart & (ViTriRow + 1).ToString).NumberFormat = FormatNumber
                         ElseIf ary(iCol).GetType().ToString.ToLower() = "system.datetime" Then
-                            wCells.Range(PosColStart & (BeginRow + 1).ToString).NumberFormat = FormatDate
+                            wCells.Range(PosColStart & (ViTriRow + 1).ToString).NumberFormat = FormatDate
                         End If
                     End If
 
@@ -349,20 +350,20 @@ Public Class sys_ExportExcel
                     wCells.Range(PosColStart & (ViTriRow + 1).ToString).Value = ary(iCol).ToString
 
                     If fBold Then
-                        wCells.Range(PosColStart & (BeginRow + 1).ToString).Font.Bold = fBold
+                        wCells.Range(PosColStart & (ViTriRow + 1).ToString).Font.Bold = fBold
                     End If
                     If fItalic Then
-                        wCells.Range(PosColStart & (BeginRow + 1).ToString).Font.Italic = fItalic
+                        wCells.Range(PosColStart & (ViTriRow + 1).ToString).Font.Italic = fItalic
                     End If
                     If fSize <> 10 Then
-                        wCells.Range(PosColStart & (BeginRow + 1).ToString).Font.Size = fSize
+                        wCells.Range(PosColStart & (ViTriRow + 1).ToString).Font.Size = fSize
                     End If
                     If Not TextAlign = isTextAlign.isDefault Then
-                        wCells.Range(PosColStart & (BeginRow + 1).ToString).HorizontalAlignment = TextAlign
+                        wCells.Range(PosColStart & (ViTriRow + 1).ToString).HorizontalAlignment = TextAlign
                     End If
                     If Not fontColor = 0 Then
                         iMau = Color.FromArgb(fontColor)
-                        wCells.Range(PosColStart & (BeginRow + 1).ToString).Font.Color = RGB(iMau.R, iMau.G, iMau.B)
+                        wCells.Range(PosColStart & (ViTriRow + 1).ToString).Font.Color = RGB(iMau.R, iMau.G, iMau.B)
                     End If
 
                     ViTriCol += 1
@@ -642,7 +643,7 @@ Public Class sys_ExportExcel
             wCells.Range(PosCol & (Row + 1).ToString).Font.Color = fontColor
 
 
-            ' isShowResult is not updated here.
+            isShowResult = ShowResult
             oExcel.Visible = ShowResult
         Catch ex As Exception
             Throw ex

@@ -38,7 +38,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub CreateTemplate_OpensStampedCopyBesideThePath()
-        Open()
+        Open(SheetNo:=2)
         Assert.Matches("\\BaoCao[0-9]+\.xls$", wBook.FullName)
         Assert.Equal(Folder, Path.GetDirectoryName(Path.GetFullPath(wBook.FullName)))
         Assert.Equal("template", File.ReadAllText(wBook.FullName))
@@ -86,6 +86,33 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub DeleteRowAndDeleteCol_RemoveContiguousBlocks()
+        Open()
+        For r As Integer = 4 To 9
+            Cell("A" & r).Value = "r" & r
+        Next
+        Export.DeleteRow(oExcel, wBook, wSheets, 4, 3)
+        Assert.Equal("r4", Cell("A4").Value)
+        Assert.Equal("r8", Cell("A5").Value)
+        Assert.Equal("r9", Cell("A6").Value)
+        Cell("E1").Value = "e"
+        Export.DeleteCol(oExcel, wBook, wSheets, 1, 3)
+        Assert.Equal("r8", Cell("A5").Value)
+        Assert.Equal("e", Cell("B1").Value)
+    End Sub
+
+    <Fact>
+    Public Sub CreateTemplate_Destroy_ClearsReferencesAfterTheLastShowResultFalse()
+        Open()
+        Export.XuatDuLieu(oExcel, wBook, wSheets, "x", 0, 0, ShowResult:=True)
+        Export.SetFormulas(oExcel, wBook, wSheets, 1, 0, "=A1", ShowResult:=False)
+        Export.CreateTemplate_Destroy(oExcel, wBook, wSheets)
+        Assert.Null(oExcel)
+        Assert.Null(wBook)
+        Assert.Null(wSheets)
+    End Sub
+
+    <Fact>
     Public Sub XuatDuLieu_String_WritesStyledCellPastZ()
         Open()
         Export.XuatDuLieu(oExcel, wBook, wSheets, "Tieu de", 2, 27, fBold:=True, fSize:=14, TextAlign:=sys_ExportExcel.sys_ExportExcel.isTextAlign.isCenter, fontColor:=&HFF0000, ShowResult:=False)
@@ -111,6 +138,25 @@ Public Class ExportTests
         Assert.Equal("#,##0.00", Cell("B2").NumberFormat)
         Assert.Equal("dd/MM/yyyy", Cell("C2").NumberFormat)
         Assert.Equal(True, Cell("C2").Font.Italic)
+    End Sub
+
+    <Fact>
+    Public Sub XuatDuLieu_DataTable_FormatsEveryRow()
+        Open()
+        Dim tb As New DataTable
+        tb.Columns.Add("So", GetType(Double))
+        tb.Columns.Add("Ngay", GetType(DateTime))
+        For i As Integer = 1 To 3
+            tb.Rows.Add(i * 1.5, New DateTime(2026, 1, i))
+        Next
+        Export.XuatDuLieu(oExcel, wBook, wSheets, tb, 4, 1, fBold:=True)
+        For r As Integer = 5 To 7
+            Assert.Equal(((r - 4) * 1.5).ToString, Cell("B" & r).Value)
+            Assert.Equal("#,##0.00", Cell("B" & r).NumberFormat)
+            Assert.Equal("dd/MM/yyyy", Cell("C" & r).NumberFormat)
+            Assert.Equal(True, Cell("C" & r).Font.Bold)
+        Next
+        Assert.Null(Cell("B8").Value)
     End Sub
 
     <Fact>
