@@ -338,7 +338,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' <summary>
         ''' Records the block as merged; the cells keep their values.
         ''' </summary>
-        Public Sub Merge(Optional ByVal Across As Object = Nothing)
+        Public Sub Merge(ByVal Across As Object)
             SetProp("MergeCells", True)
         End Sub
 
@@ -369,7 +369,7 @@ Namespace Microsoft.Office.Interop.Excel
         ''' properties that Paste names. Column widths are not kept, so xlPasteColumnWidths changes
         ''' nothing. SkipBlanks and Transpose are not used.
         ''' </summary>
-        Public Sub PasteSpecial(Optional ByVal Paste As XlPasteType = XlPasteType.xlPasteAllExceptBorders, Optional ByVal Operation As XlPasteSpecialOperation = XlPasteSpecialOperation.xlPasteSpecialOperationNone, Optional ByVal SkipBlanks As Object = Nothing, Optional ByVal Transpose As Object = Nothing)
+        Public Sub PasteSpecial(ByVal Paste As XlPasteType, ByVal Operation As XlPasteSpecialOperation, ByVal SkipBlanks As Object, ByVal Transpose As Object)
             Try
                 If Clipboard Is Nothing Then
                     Throw New InvalidOperationException("Nothing has been copied.")
