@@ -196,15 +196,23 @@ Namespace Microsoft.Office.Interop.Excel
             If Not m.Success Then
                 Throw New ArgumentException("Not a cell address: " & Address)
             End If
-            Col = 0
-            For Each ch As Char In m.Groups(1).Value
-                Col = Col * 26 + Asc(ch) - Asc("A"c) + 1
-            Next
+            Col = ColumnNumber(m.Groups(1).Value)
             Row = CInt(m.Groups(2).Value)
             If Row < 1 OrElse Row > Worksheet.MaxRow OrElse Col > Worksheet.MaxCol Then
                 Throw New ArgumentException("Not a cell address: " & Address)
             End If
         End Sub
+
+        ''' <summary>
+        ''' "A" is 1, "Z" 26, "AA" 27; the OleDb replacement uses it too.
+        ''' </summary>
+        Friend Shared Function ColumnNumber(ByVal Letters As String) As Integer
+            Dim n As Integer = 0
+            For Each ch As Char In Letters.ToUpper()
+                n = n * 26 + Asc(ch) - Asc("A"c) + 1
+            Next
+            Return n
+        End Function
 
         Public ReadOnly Property Rows As Range
             Get

@@ -99,12 +99,12 @@ Namespace OleDb
                 End If
                 Dim rows As List(Of Object()) = Command.Connection.Sheets(m.Groups(1).Value)
                 Dim row1 As Integer = CInt(m.Groups(3).Value)
-                Dim col1 As Integer = ColumnNumber(m.Groups(2).Value)
+                Dim col1 As Integer = Microsoft.Office.Interop.Excel.Range.ColumnNumber(m.Groups(2).Value)
                 If row1 < 1 OrElse CInt(m.Groups(5).Value) < 1 Then
                     Throw New ArgumentException("'" & m.Groups(2).Value & m.Groups(3).Value & ":" & m.Groups(4).Value & m.Groups(5).Value & "' is not a valid range.")
                 End If
                 Dim row2 As Integer = Math.Min(CInt(m.Groups(5).Value), rows.Count)
-                Dim col2 As Integer = Math.Min(ColumnNumber(m.Groups(4).Value), If(rows.Count = 0, 0, rows.Max(Function(r) r.Length)))
+                Dim col2 As Integer = Math.Min(Microsoft.Office.Interop.Excel.Range.ColumnNumber(m.Groups(4).Value), If(rows.Count = 0, 0, rows.Max(Function(r) r.Length)))
                 Dim cell = Function(r As Integer, c As Integer) If(c <= rows(r - 1).Length, rows(r - 1)(c - 1), Nothing)
 
                 Dim table As New DataTable(srcTable)
@@ -126,14 +126,6 @@ Namespace OleDb
             Catch ex As Exception
                 Throw ex
             End Try
-        End Function
-
-        Private Shared Function ColumnNumber(ByVal Letters As String) As Integer
-            Dim n As Integer = 0
-            For Each ch As Char In Letters.ToUpper()
-                n = n * 26 + Asc(ch) - Asc("A"c) + 1
-            Next
-            Return n
         End Function
     End Class
 
