@@ -13,13 +13,17 @@ Public Class sys_ExportExcel
         Try
             Dim wBooks As Excel.Workbooks
 
-            'Kill Process at Server by name "Excel.exe"
+            'Kill Process at Server by name "Excel.exe", only the one this object started before
             Dim IndexArr() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("EXCEL")
             For Each IndexProcess As System.Diagnostics.Process In IndexArr
-                IndexProcess.Kill()
+                If Not Me.IndexProcess Is Nothing AndAlso IndexProcess.Id = Me.IndexProcess.Id Then
+                    IndexProcess.Kill()
+                End If
             Next
 
             oExcel = CreateObject("Excel.Application")
+            ' The Excel process that was not running before is the one just started.
+            Me.IndexProcess = System.Diagnostics.Process.GetProcessesByName("EXCEL").FirstOrDefault(Function(p) Not IndexArr.Any(Function(o) o.Id = p.Id))
 
             If strTemplateLocation.Length <> 0 AndAlso strFileLocation.Length <> 0 Then
                 Dim path() As String = strFileLocation.Split("\")
@@ -57,13 +61,17 @@ Public Class sys_ExportExcel
         Try
             Dim wBooks As Excel.Workbooks
 
-            'Kill Process at Server by name "Excel.exe"
+            'Kill Process at Server by name "Excel.exe", only the one this object started before
             Dim IndexArr() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("EXCEL")
             For Each IndexProcess As System.Diagnostics.Process In IndexArr
-                IndexProcess.Kill()
+                If Not Me.IndexProcess Is Nothing AndAlso IndexProcess.Id = Me.IndexProcess.Id Then
+                    IndexProcess.Kill()
+                End If
             Next
 
             oExcel = CreateObject("Excel.Application")
+            ' The Excel process that was not running before is the one just started.
+            Me.IndexProcess = System.Diagnostics.Process.GetProcessesByName("EXCEL").FirstOrDefault(Function(p) Not IndexArr.Any(Function(o) o.Id = p.Id))
 
             If strTemplateLocation.Length <> 0 AndAlso strFileLocation.Length <> 0 Then
                 Dim path() As String = strFileLocation.Split(".")
@@ -134,27 +142,32 @@ Public Class sys_ExportExcel
 
     Public Sub CreateTemplate_Destroy(ByRef oExcel As Excel.Application, ByRef wBook As Excel.Workbook, ByRef wSheets As Excel.Sheets)
         Dim pathfile As String
-        ' Any failure in this block is swallowed, and the caller's references stay set if an
+        ' A failure in this block is rethrown, and the caller's references stay set if an
         ' earlier step throws.
         Try
             ' The path is read first, because ActiveWorkbook is reached through oExcel, which is
             ' cleared below.
             pathfile = oExcel.ActiveWorkbook.FullName 'Xac dinh vi tri file Excel
-            For Each IndexProcess In System.Diagnostics.Process.GetProcessesByName("EXCEL")
+            ' The workbook is closed without saving and Excel quits; the Excel process that
+            ' CreateTemplate started, if it is still running, is then ended.
+            wBook.Close(False)
+            oExcel.Quit()
+            If Not IndexProcess Is Nothing AndAlso Not IndexProcess.HasExited Then
                 IndexProcess.Kill()
-            Next
+            End If
+            IndexProcess = Nothing
             ' isShowResult holds the ShowResult of the last call that takes one.
             If isShowResult Then
                 System.Diagnostics.Process.Start(pathfile)   'Mo file Excel
             End If
 
-            ' Only the caller's variables are cleared; nothing here saves or closes the workbook.
             oExcel = Nothing
 
             wBook = Nothing
 
             wSheets = Nothing
         Catch ex As Exception
+            Throw ex
         End Try
     End Sub
 
@@ -490,8 +503,8 @@ Public Class sys_ExportExcel
     End Sub
 
     ''' <summary>
-    ''' For each column, copies the formula of the cell above when there is one; otherwise writes
-    ''' the row's value.
+    ''' For each column, copies the formula of the cell above when there is one, in R1C1 form so that
+    ''' its relative references move down a row; otherwise writes the row's value.
     ''' </summary>
     Public Sub XuatDuLieu_CopyCongThuc(ByRef oExcel As Excel.Application, ByRef wBook As Excel.Workbook, ByRef wSheets As Excel.Sheets, ByVal dr As DataRow, ByVal BeginRow As Integer, ByVal BeginCol As Integer, Optional ByVal EndRow As Integer = -1, Optional ByVal EndCol As Integer = -1, Optional ByVal fBold As Boolean = False, Optional ByVal fItalic As Boolean = False, Optional ByVal fSize As Integer = 10, Optional ByVal TextAlign As isTextAlign = isTextAlign.isDefault, Optional ByVal fontColor As Integer = 0, Optional ByVal ShowResult As Boolean = True, Optional ByVal SheetNo As Integer = 1)
         Try
@@ -511,7 +524,7 @@ Public Class sys_ExportExcel
                 ' ViTriRow is 0-based, so this address is the 1-based row just above the target
                 ' row. A BeginRow of 0 gives an address such as "A0", which Excel rejects.
                 If wCells.Range(PosColStart & ViTriRow.ToString).HasFormula = True Then
-                    wCells.Range(PosColStart & (ViTriRow + 1).ToString).Formula = wCells.Range(PosColStart & ViTriRow.ToString).FormulaR1C1
+                    wCells.Range(PosColStart & (ViTriRow + 1).ToString).FormulaR1C1 = wCells.Range(PosColStart & ViTriRow.ToString).FormulaR1C1
                 Else
                     wCells.Range(PosColStart & (ViTriRow + 1).ToString).Value = ary(iCol).ToString
 
@@ -652,7 +665,8 @@ Public Class sys_ExportExcel
 
 
     ''' <summary>
-    ''' Copies the formula text of one cell into another; both positions are 0-based.
+    ''' Copies the formula of one cell into another in R1C1 form, so that relative references keep
+    ''' their distance as in Excel's copy and paste; both positions are 0-based.
     ''' </summary>
     Public Sub CopyFormulas(ByVal oExcel As Excel.Application, ByVal wBook As Excel.Workbook, ByVal wSheets As Excel.Sheets, ByVal RowFormula As Integer, ByVal ColFormula As Integer, ByVal RowForNew As Integer, ByVal ColForNew As Integer, Optional ByVal ShowResult As Boolean = True, Optional ByVal SheetNo As Integer = 1)
         Try
@@ -673,7 +687,7 @@ Public Class sys_ExportExcel
             wCells = wSheet.Cells
 
 
-            wCells.Range(PosColTarget & (RowForNew + 1).ToString).Formula = wCells.Range(PosColSource & (RowFormula + 1).ToString).FormulaR1C1
+            wCells.Range(PosColTarget & (RowForNew + 1).ToString).FormulaR1C1 = wCells.Range(PosColSource & (RowFormula + 1).ToString).FormulaR1C1
 
             isShowResult = ShowResult
             oExcel.Visible = ShowResult
@@ -751,16 +765,17 @@ Public Class sys_ExportExcel
             ' Jet names a worksheet with a trailing "$", so this gives, for example,
             ' "[Sheet1$B4:D20]".
             Dim strSQL As String = "Select * from [" + sheetName + strRangeCell + "]"
-            Dim connect As New OleDb.OleDbConnection(strConnection)
+            Using connect As New OleDb.OleDbConnection(strConnection)
 
-            connect.Open()
-            Dim cmd As New OleDb.OleDbCommand(strSQL, connect)
-            Dim ds As New DataSet
-            Dim oleda As New OleDb.OleDbDataAdapter(cmd)
-            ' The filled table takes the sheet name as its name.
-            oleda.Fill(ds, sheetName)
-            connect.Close()
-            Return ds
+                connect.Open()
+                Dim cmd As New OleDb.OleDbCommand(strSQL, connect)
+                Dim ds As New DataSet
+                Dim oleda As New OleDb.OleDbDataAdapter(cmd)
+                ' The filled table takes the sheet name as its name.
+                oleda.Fill(ds, sheetName)
+                connect.Close()
+                Return ds
+            End Using
 
         Catch ex As Exception
             Throw ex
@@ -776,15 +791,16 @@ Public Class sys_ExportExcel
 
             Dim strConnection As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + excelFile + ";Extended Properties=""Excel 8.0;HDR=YES;"""
             Dim strSQL As String = "Select * from [" + sheetName + strRangeCell + "]"
-            Dim connect As New OleDb.OleDbConnection(strConnection)
+            Using connect As New OleDb.OleDbConnection(strConnection)
 
-            connect.Open()
-            Dim cmd As New OleDb.OleDbCommand(strSQL, connect)
-            Dim ds As New DataSet
-            Dim oleda As New OleDb.OleDbDataAdapter(cmd)
-            oleda.Fill(ds, sheetName)
-            connect.Close()
-            Return ds
+                connect.Open()
+                Dim cmd As New OleDb.OleDbCommand(strSQL, connect)
+                Dim ds As New DataSet
+                Dim oleda As New OleDb.OleDbDataAdapter(cmd)
+                oleda.Fill(ds, sheetName)
+                connect.Close()
+                Return ds
+            End Using
 
         Catch ex As Exception
             Throw ex

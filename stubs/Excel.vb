@@ -1,7 +1,7 @@
 ' Stand-in for Microsoft Excel, which this machine lacks (no Excel, no COM): a plain in-memory
 ' workbook model under the interop namespace, holding only the members that sys_ExportExcel.vb
 ' calls. It does not read or save the workbook file's cells and does no calculation; formulas are
-' kept as text.
+' kept as A1 text, which FormulaR1C1 reads and writes in R1C1.
 Namespace Microsoft.Office.Interop.Excel
 
     Public Enum XlPasteType
@@ -37,6 +37,12 @@ Namespace Microsoft.Office.Interop.Excel
         Public Sub New()
             Workbooks = New Workbooks(Me)
         End Sub
+
+        ''' <summary>
+        ''' The stand-in runs in the caller's process, so there is no Excel process to end.
+        ''' </summary>
+        Public Sub Quit()
+        End Sub
     End Class
 
     Public Class Workbooks
@@ -52,7 +58,7 @@ Namespace Microsoft.Office.Interop.Excel
                 If Not IO.File.Exists(Filename) Then
                     Throw New IO.FileNotFoundException("Cannot find the workbook.", Filename)
                 End If
-                Dim book As New Workbook(Filename)
+                Dim book As New Workbook(Filename, Me)
                 Books.Add(book)
                 App.ActiveWorkbook = book
                 Return book
@@ -60,6 +66,11 @@ Namespace Microsoft.Office.Interop.Excel
                 Throw ex
             End Try
         End Function
+
+        Friend Sub Remove(ByVal book As Workbook)
+            Books.Remove(book)
+            If App.ActiveWorkbook Is book Then App.ActiveWorkbook = Books.LastOrDefault()
+        End Sub
 
         ''' <summary>
         ''' 1-based, in the order the workbooks were opened.
@@ -74,9 +85,19 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Workbook
         Public ReadOnly Property FullName As String
         Public ReadOnly Property Worksheets As New Sheets
+        Private ReadOnly Books As Workbooks
 
-        Friend Sub New(ByVal _FullName As String)
+        Friend Sub New(ByVal _FullName As String, ByVal _Books As Workbooks)
             FullName = _FullName
+            Books = _Books
+        End Sub
+
+        ''' <summary>
+        ''' Takes the workbook out of the open ones. The stand-in saves no cells, so SaveChanges is
+        ''' not used.
+        ''' </summary>
+        Public Sub Close(ByVal SaveChanges As Object)
+            Books.Remove(Me)
         End Sub
     End Class
 
@@ -302,16 +323,55 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         ''' <summary>
-        ''' The same stored text as Formula: there is no translation between A1 and R1C1.
+        ''' The formula with its A1 references written in R1C1 from this range's top-left cell: seen
+        ''' from A2, "B1" is "R[-1]C[1]" and "$B$1" is "R1C2". Setting it turns R1C1 references back
+        ''' into A1 from the same cell.
         ''' </summary>
         Public Property FormulaR1C1 As Object
             Get
-                Return Formula
+                If Not HasFormula Then Return Formula
+                Return Regex.Replace(GetProp("Formula").ToString, "(?<![A-Z0-9_])(\$?)([A-Z]{1,3})(\$?)([0-9]+)(?![A-Z0-9_(])", Function(m) "R" & Offset(m.Groups(3).Value, CInt(m.Groups(4).Value), Row1) & "C" & Offset(m.Groups(1).Value, ColumnNumber(m.Groups(2).Value), Col1), RegexOptions.IgnoreCase)
             End Get
             Set(ByVal v As Object)
-                Formula = v
+                If v Is Nothing OrElse Not v.ToString.StartsWith("=") Then
+                    Formula = v
+                Else
+                    Formula = Regex.Replace(v.ToString, "(?<![A-Z0-9_])R(\[-?[0-9]+\]|[0-9]*)C(\[-?[0-9]+\]|[0-9]*)(?![A-Z0-9_(])", Function(m) Reference(m.Groups(2).Value, Col1, True) & Reference(m.Groups(1).Value, Row1, False), RegexOptions.IgnoreCase)
+                End If
             End Set
         End Property
+
+        ''' <summary>
+        ''' One R1C1 part from an A1 row or column number: the number where Dollar is "$", else its
+        ''' distance from Origin in brackets, or nothing where it is Origin.
+        ''' </summary>
+        Private Shared Function Offset(ByVal Dollar As String, ByVal Number As Integer, ByVal Origin As Integer) As String
+            If Dollar = "$" Then Return Number.ToString
+            If Number = Origin Then Return ""
+            Return "[" & (Number - Origin) & "]"
+        End Function
+
+        ''' <summary>
+        ''' One A1 row or column from an R1C1 part: "5" gives "$5" (or "$E"), "[-1]" the one before
+        ''' Origin, "" Origin itself.
+        ''' </summary>
+        Private Shared Function Reference(ByVal Part As String, ByVal Origin As Integer, ByVal IsColumn As Boolean) As String
+            Dim absolute As Boolean = Part <> "" AndAlso Not Part.StartsWith("[")
+            Dim n As Integer = If(Part = "", Origin, If(absolute, CInt(Part), Origin + CInt(Part.Trim("["c, "]"c))))
+            Return If(absolute, "$", "") & If(IsColumn, ColumnLetters(n), n.ToString)
+        End Function
+
+        ''' <summary>
+        ''' 1 is "A", 26 "Z", 27 "AA".
+        ''' </summary>
+        Private Shared Function ColumnLetters(ByVal Number As Integer) As String
+            Dim letters As String = ""
+            While Number > 0
+                letters = Chr(Asc("A"c) + (Number - 1) Mod 26) & letters
+                Number = (Number - 1) \ 26
+            End While
+            Return letters
+        End Function
 
         Public ReadOnly Property HasFormula As Boolean
             Get

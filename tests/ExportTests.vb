@@ -71,6 +71,21 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub CreateTemplateAndDestroy_LeaveAnotherExcelRunning()
+        File.Copy("/bin/sleep", Folder & "/EXCEL")
+        Using other As Process = Process.Start(Folder & "/EXCEL", "30")
+            Try
+                Open()
+                Assert.False(other.WaitForExit(300))
+                Export.CreateTemplate_Destroy(oExcel, wBook, wSheets)
+                Assert.False(other.WaitForExit(300))
+            Finally
+                If Not other.HasExited Then other.Kill()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InsertRowAndInsertCol_OpenBlankRowsAndColumns()
         Open()
         Cell("A5").Value = "row5"
@@ -174,7 +189,7 @@ Public Class ExportTests
         Open()
         Cell("A1").Formula = "=SUM(B1:C1)"
         Export.XuatDuLieu_CopyCongThuc(oExcel, wBook, wSheets, Row("x", "y"), 1, 0)
-        Assert.Equal("=SUM(B1:C1)", Cell("A2").Formula)
+        Assert.Equal("=SUM(B2:C2)", Cell("A2").Formula)
         Assert.Equal("y", Cell("B2").Value)
     End Sub
 
@@ -203,7 +218,7 @@ Public Class ExportTests
         Assert.Equal(True, Cell("A1").Font.Bold)
         Assert.Equal("", Export.GetFormulas(oExcel, wBook, wSheets, 0, 1))
         Export.CopyFormulas(oExcel, wBook, wSheets, 0, 0, 3, 3)
-        Assert.Equal("=B1+C1", Cell("D4").Formula)
+        Assert.Equal("=E4+F4", Cell("D4").Formula)
     End Sub
 
     <Fact>
