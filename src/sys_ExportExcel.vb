@@ -14,16 +14,16 @@ Public Class sys_ExportExcel
             Dim wBooks As Excel.Workbooks
 
             'Kill Process at Server by name "Excel.exe", only the one this object started before
-            Dim IndexArr() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("EXCEL")
-            For Each IndexProcess As System.Diagnostics.Process In IndexArr
-                If Not Me.IndexProcess Is Nothing AndAlso IndexProcess.Id = Me.IndexProcess.Id Then
-                    IndexProcess.Kill()
+            Dim RunningExcel() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("EXCEL")
+            For Each RunningProcess As System.Diagnostics.Process In RunningExcel
+                If Not ExcelProcess Is Nothing AndAlso RunningProcess.Id = ExcelProcess.Id Then
+                    RunningProcess.Kill()
                 End If
             Next
 
             oExcel = CreateObject("Excel.Application")
             ' The Excel process that was not running before is the one just started.
-            Me.IndexProcess = System.Diagnostics.Process.GetProcessesByName("EXCEL").FirstOrDefault(Function(p) Not IndexArr.Any(Function(o) o.Id = p.Id))
+            ExcelProcess = System.Diagnostics.Process.GetProcessesByName("EXCEL").FirstOrDefault(Function(p) Not RunningExcel.Any(Function(o) o.Id = p.Id))
 
             If strTemplateLocation.Length <> 0 AndAlso strFileLocation.Length <> 0 Then
                 Dim path() As String = strFileLocation.Split("\")
@@ -62,16 +62,16 @@ Public Class sys_ExportExcel
             Dim wBooks As Excel.Workbooks
 
             'Kill Process at Server by name "Excel.exe", only the one this object started before
-            Dim IndexArr() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("EXCEL")
-            For Each IndexProcess As System.Diagnostics.Process In IndexArr
-                If Not Me.IndexProcess Is Nothing AndAlso IndexProcess.Id = Me.IndexProcess.Id Then
-                    IndexProcess.Kill()
+            Dim RunningExcel() As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessesByName("EXCEL")
+            For Each RunningProcess As System.Diagnostics.Process In RunningExcel
+                If Not ExcelProcess Is Nothing AndAlso RunningProcess.Id = ExcelProcess.Id Then
+                    RunningProcess.Kill()
                 End If
             Next
 
             oExcel = CreateObject("Excel.Application")
             ' The Excel process that was not running before is the one just started.
-            Me.IndexProcess = System.Diagnostics.Process.GetProcessesByName("EXCEL").FirstOrDefault(Function(p) Not IndexArr.Any(Function(o) o.Id = p.Id))
+            ExcelProcess = System.Diagnostics.Process.GetProcessesByName("EXCEL").FirstOrDefault(Function(p) Not RunningExcel.Any(Function(o) o.Id = p.Id))
 
             If strTemplateLocation.Length <> 0 AndAlso strFileLocation.Length <> 0 Then
                 Dim path() As String = strFileLocation.Split(".")
@@ -152,10 +152,10 @@ Public Class sys_ExportExcel
             ' CreateTemplate started, if it is still running, is then ended.
             wBook.Close(False)
             oExcel.Quit()
-            If Not IndexProcess Is Nothing AndAlso Not IndexProcess.HasExited Then
-                IndexProcess.Kill()
+            If Not ExcelProcess Is Nothing AndAlso Not ExcelProcess.HasExited Then
+                ExcelProcess.Kill()
             End If
-            IndexProcess = Nothing
+            ExcelProcess = Nothing
             ' isShowResult holds the ShowResult of the last call that takes one.
             If isShowResult Then
                 System.Diagnostics.Process.Start(pathfile)   'Mo file Excel
@@ -171,7 +171,7 @@ Public Class sys_ExportExcel
         End Try
     End Sub
 
-    Private IndexProcess As System.Diagnostics.Process
+    Private ExcelProcess As System.Diagnostics.Process
     Private isShowResult As Boolean = False
     Private strPathExcel As String = ""
     Dim wSheet As Excel.Worksheet
