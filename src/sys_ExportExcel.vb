@@ -85,11 +85,11 @@ Public Class sys_ExportExcel
 
                 strPathExcel = strFileLocation
 
-                Dim arr1() As String = strFileLocation.Split("\")
-                Dim FileName As String = arr1(arr1.Length - 1)
+                Dim arrFilePath() As String = strFileLocation.Split("\")
+                Dim FileName As String = arrFilePath(arrFilePath.Length - 1)
 
-                Dim arr2() As String = strTemplateLocation.Split("\")
-                Dim FileName1 As String = arr2(arr2.Length - 1)
+                Dim arrTemplatePath() As String = strTemplateLocation.Split("\")
+                Dim FileNameTemplate As String = arrTemplatePath(arrTemplatePath.Length - 1)
 
 
                 System.IO.File.Copy(strTemplateLocation, strFileLocation, True)
@@ -105,7 +105,7 @@ Public Class sys_ExportExcel
                 ' Every occurrence of the template's file name in the XML text is replaced with
                 ' the copy's name, so any mention of the template file in the markup now names the
                 ' copy.
-                myxml = myxml.Replace(FileName1, FileName)
+                myxml = myxml.Replace(FileNameTemplate, FileName)
                 fileXML.InnerXml = myxml
                 fileXML.Save(strFileLocation)
 
