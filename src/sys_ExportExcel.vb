@@ -76,8 +76,7 @@ Public Class sys_ExportExcel
             If strTemplateLocation.Length <> 0 AndAlso strFileLocation.Length <> 0 Then
                 Dim path() As String = strFileLocation.Split(".")
 
-                Dim strTime As String = ""
-                strTime = DateTime.Now.Year.ToString + DateTime.Now.Month.ToString + DateTime.Now.Day.ToString + DateTime.Now.Hour.ToString + DateTime.Now.Minute.ToString + DateTime.Now.Second.ToString
+                Dim strTime As String = DateTime.Now.Year.ToString + DateTime.Now.Month.ToString + DateTime.Now.Day.ToString + DateTime.Now.Hour.ToString + DateTime.Now.Minute.ToString + DateTime.Now.Second.ToString
                 ' The whole path is split on dots, not just the file name, so only a path whose
                 ' one dot starts the extension keeps its folders. For example, "C:\Out\Bao.xml"
                 ' becomes "C:\Out\Bao" + stamp + ".xml".
@@ -100,13 +99,10 @@ Public Class sys_ExportExcel
                 ' The template must be an XML workbook; a binary .xls fails to load here with
                 ' XmlException.
                 fileXML.Load(strFileLocation)
-                Dim myxml As String
-                myxml = fileXML.InnerXml
                 ' Every occurrence of the template's file name in the XML text is replaced with
                 ' the copy's name, so any mention of the template file in the markup now names the
                 ' copy.
-                myxml = myxml.Replace(FileNameTemplate, FileName)
-                fileXML.InnerXml = myxml
+                fileXML.InnerXml = fileXML.InnerXml.Replace(FileNameTemplate, FileName)
                 fileXML.Save(strFileLocation)
 
 
@@ -711,8 +707,7 @@ Public Class sys_ExportExcel
 
             ' An empty string means the cell holds a constant or nothing.
             If wCells.Range(PosCol & (Row + 1).ToString).HasFormula = True Then
-                Dim obj As Object = wCells.Range(PosCol & (Row + 1).ToString).Formula
-                Return CType(obj, String)
+                Return wCells.Range(PosCol & (Row + 1).ToString).Formula
             End If
             Return ""
 
@@ -871,8 +866,8 @@ Public Class sys_ExportExcel
 
             For i As Integer = 0 To arrSheet.Length - 1
                 drNew = dt.NewRow
-                drNew("Code") = arrSheet(i).ToString
-                drNew("Name") = arrSheet(i).ToString
+                drNew("Code") = arrSheet(i)
+                drNew("Name") = arrSheet(i)
                 dt.Rows.Add(drNew)
             Next
             ds.Tables.Add(dt)
